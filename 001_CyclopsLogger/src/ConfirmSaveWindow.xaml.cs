@@ -92,7 +92,7 @@ namespace CyclopsLogger
         }
         private void btnCancel_Click(object sender, RoutedEventArgs e)
         {
-            
+            this.DialogResult = false;
         }
 
         private void tbPath_MouseLeftButtonDown(object sender, MouseButtonEventArgs e)

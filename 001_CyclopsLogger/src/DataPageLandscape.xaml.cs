@@ -4,17 +4,12 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Navigation;
-using CyclopsSDK;
-using Xceed.Wpf.Toolkit.PropertyGrid.Editors;
 using System.Windows.Media;
 using System.Windows.Threading;
 using System.ComponentModel;
 using GraphControls;
 using System.IO;
-using EZLocalize;
 using System.Windows.Input;
-using CyclopsManager;
-using LicenseValidator;
 using System.Windows.Markup;
 
 
@@ -35,7 +30,7 @@ namespace CyclopsLogger
 
         #region Instance Variables
 
-        CyclopsSDK.CyclopsDevice m_Cyclops;
+        CyclopsDevice m_Cyclops;
         MyViewModel m_ViewModel;
         public DelegateAddValue m_DelegateAddValue;
 
@@ -411,7 +406,7 @@ namespace CyclopsLogger
                 if (m_ViewModel.MeasurementList == null) return;
 
                 int i = 0;
-                foreach (CyclopsManager.Measurement measurement in m_ViewModel.MeasurementList)
+                foreach (Measurement measurement in m_ViewModel.MeasurementList)
                 {
                     // Walks the list from its last element to its first. With 3 items, indexes 2,
                     // 1 and 0 go to x = 0, 1 and 2.
@@ -466,7 +461,7 @@ namespace CyclopsLogger
 
         #region Chart control
 
-        void AddChartPoint(CyclopsManager.Measurement measurement)
+        void AddChartPoint(Measurement measurement)
         {
             // X is the running point index, resynchronised from series1's count after each add.
             double x = (double)m_ChartNumPoints;
@@ -534,7 +529,7 @@ namespace CyclopsLogger
                 // Open document 
                 string filename = dlg.FileName;
                 // A cancelled dialog leaves the current path and data untouched.
-                m_ViewModel.CurrentFilePathName = filename;
+                m_ViewModel.FilePathAndName = filename;
 
 
                 m_ViewModel.ReadValuesFromFile(filename);

@@ -5,22 +5,15 @@ using System.ComponentModel;
 using System.Diagnostics;
 using System.IO.Ports;
 using System.Windows.Navigation;
-using CyclopsSDK;
-using GraphControl.Controls;
 using Telerik.Windows.Controls;
 using System.Windows;
 using System.Windows.Threading;
 using System.Xml.Serialization;
 using System.Windows.Markup;
 using Xceed.Wpf.Toolkit;
-using LicenseSDK;
 using System.Windows.Interop;
 using Microsoft.Win32;
-using Telerik.Windows.Controls.GridView;
-using Telerik.Windows.Data;
-using Aga.Controls;
 using System.Windows.Media.Media3D;
-using EZLocalize;
 using System.Timers;
 using System.Xml.XPath;
 
@@ -87,7 +80,7 @@ namespace CyclopsLogger
             // as empty text.
             switch (mLicenseSDK.LicenseModel.LicenseCurrentState)
             {
-                case LicenseState.InvalidError:
+                case LicenseState.Error:
                     mLicenseSDK.LicenseModel.LicenseStateString =
                         (String)TryFindResource("LicenseValidationErrorStr");
                     break;
@@ -95,7 +88,7 @@ namespace CyclopsLogger
                     mLicenseSDK.LicenseModel.LicenseStateString =
                         (String)TryFindResource("LicenseExpiredStr");
                     break;
-                case LicenseState.ValidTrial:
+                case LicenseState.InTrial:
                     // Example: 12 days and 5 hours left gives "<TrialExpiresStr> 12 <DaysStr> (5
                     // <HoursStr>)".
                     mLicenseSDK.LicenseModel.LicenseStateString =
@@ -103,7 +96,7 @@ namespace CyclopsLogger
                              (String)TryFindResource("DaysStr") + " (" + mLicenseSDK.RemainingTrialHours.ToString() + " " +
                                 (String)TryFindResource("HoursStr") + ")";
                     break;
-                case LicenseState.Licensed:
+                case LicenseState.Valid:
                     mLicenseSDK.LicenseModel.LicenseStateString =
                        (String)TryFindResource("LicensedToStr") + mLicenseSDK.UsersFirstName + " " +
                                                mLicenseSDK.UsersLastName;
@@ -143,7 +136,7 @@ namespace CyclopsLogger
         /// </summary>
         private void SetLicenseButtonStates()
         {
-            if (mLicenseSDK.LicenseModel.LicenseCurrentState == LicenseState.Licensed)
+            if (mLicenseSDK.LicenseModel.LicenseCurrentState == LicenseState.Valid)
                 return;
 
             // Requesting a key needs both a confirmed email and a valid activation key. Server

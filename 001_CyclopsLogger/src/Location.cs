@@ -79,6 +79,7 @@ namespace CyclopsLogger
         /// deserialising.
         /// </summary>
         [XmlIgnore]
+        [CsvIgnore]
         public BitmapImage LocationImage { get; set; }
 
         [XmlIgnore]

@@ -37,8 +37,8 @@ namespace CyclopsLogger
             // Initialise the viewmodel and give it the devicemanager to hold
 
             m_Cyclops = new CyclopsDevice(false);
-            // The view model and the first page share this one device, which Window_Closing
-            // disposes.
+            // The view model and the first page share this one device. A new search replaces it
+            // (and disposes it); Window_Closing disposes the view model's current device.
             viewModel = new MyViewModel(m_Cyclops);
 
             var licenseShow = new StartupWindow();
@@ -136,7 +136,7 @@ namespace CyclopsLogger
 
         private void Window_Closing(object sender, System.ComponentModel.CancelEventArgs e)
         {
-            m_Cyclops.Dispose();
+            viewModel.Cyclops.Dispose();
         }
 
         private void Image_MouseLeftButtonDown_1(object sender, MouseButtonEventArgs e)

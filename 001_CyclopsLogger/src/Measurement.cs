@@ -234,6 +234,6 @@ namespace CyclopsLogger
         private String mRoute; // the route from device
         private String mLocation; //the location from device
 
-        private CyclopsDevice.TemperatureUnits mTemperatureUnits = CyclopsDevice.TemperatureUnits.Centigrade; // the temperature units setting of the device.
+        private CyclopsDevice.TemperatureUnits mTemperatureUnits = CyclopsDevice.TemperatureUnits.Celcius; // the temperature units setting of the device.
     }
 }

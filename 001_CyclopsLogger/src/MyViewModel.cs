@@ -1,4 +1,3 @@
-using CyclopsLogger.Port;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -35,6 +34,16 @@ namespace CyclopsLogger
         private TextWriter m_DatafileStream;
 
         public delegate void ReadStoredDataDelegate();
+
+        /// <summary>
+        /// What AddValue(CyclopsMeasurement) did with a reading: 1 added it, 2 added it and
+        /// converted the list to new units.
+        /// </summary>
+        public enum NewMeasurementResponse
+        {
+            Completed = 1,
+            ReplacedLast = 2
+        }
 
         public event ReadStoredDataDelegate ReadStoredDataEvent;
 
@@ -76,9 +85,9 @@ namespace CyclopsLogger
         /// </summary>
         void m_Cyclops_MemoryDownloadCompleted()
         {
-            // An empty stored array ends here, leaving DownloadFileName and the device memory
-            // untouched.
-            if (m_Cyclops.mCyclopsStoredData.Count() <= 0) return; // this means no data was found
+            // An empty stored array (every slot null) ends here, leaving DownloadFileName and the
+            // device memory untouched.
+            if (m_Cyclops.mCyclopsStoredData.Count(c => c != null) <= 0) return; // this means no data was found
 
             ObservableCollection<Measurement> DataList = new ObservableCollection<Measurement>();
             // Walks the stored array backwards, so DataList is in reverse device order and
@@ -251,19 +260,10 @@ namespace CyclopsLogger
             // if erase selected, erase memory space
             if (EraseAfterDownload)
             {
-                // Compares the Route text set above with "0" to "9". Only one memory space is
-                // cleared, and only when that text is a single digit; a route name or ID tail that
-                // is not a digit clears nothing.
-                if (DataList[0].Route == "0") { m_Cyclops.ClearCyclopsMemory(0); }
-                if (DataList[0].Route == "1") { m_Cyclops.ClearCyclopsMemory(1); }
-                if (DataList[0].Route == "2") { m_Cyclops.ClearCyclopsMemory(2); }
-                if (DataList[0].Route == "3") { m_Cyclops.ClearCyclopsMemory(3); }
-                if (DataList[0].Route == "4") { m_Cyclops.ClearCyclopsMemory(4); }
-                if (DataList[0].Route == "5") { m_Cyclops.ClearCyclopsMemory(5); }
-                if (DataList[0].Route == "6") { m_Cyclops.ClearCyclopsMemory(6); }
-                if (DataList[0].Route == "7") { m_Cyclops.ClearCyclopsMemory(7); }
-                if (DataList[0].Route == "8") { m_Cyclops.ClearCyclopsMemory(8); }
-                if (DataList[0].Route == "9") { m_Cyclops.ClearCyclopsMemory(9); }
+                // Clears the memory space of the entry DataList[0] came from (the last stored
+                // entry), and only spaces 0 to 9.
+                int space = m_Cyclops.mCyclopsStoredData.Last(c => c != null).CyclopsMemorySpace;
+                if (space >= 0 && space <= 9) { m_Cyclops.ClearCyclopsMemory(space); }
 
             }
         }
@@ -462,7 +462,7 @@ namespace CyclopsLogger
         private bool mCyclopsIsMeltmaster;
         /// <summary>
         /// Everything written to the current CSV file. The whole collection is rewritten on each
-        /// save, and it is cleared when a new file starts at 2000 entries.
+        /// save, and it is cleared whenever a new file starts (CreateNewDataFile).
         /// </summary>
         private ObservableCollection<Measurement> CsvFileDataCollection = new ObservableCollection<Measurement>();
         private bool mCyclopsIsOutOfRange;
@@ -501,6 +501,7 @@ namespace CyclopsLogger
             m_DataFileSerializer = new XmlSerializer(typeof(ObservableCollection<Measurement>));
             string fileName = CreateNewFileName();
             FilePathAndName = fileName;
+            CsvFileDataCollection.Clear();
             if (!Directory.Exists(LoggerSettings.DataFileLocation))
             {
                 Directory.CreateDirectory(LoggerSettings.DataFileLocation);
@@ -1043,9 +1044,9 @@ namespace CyclopsLogger
                     switch (val.DataCode)
                     {
                         case DataCode.Instant: val.InstantTemp = (float)mCyclopsCorrection.CorrectTempForBackground(val.InstantTemp, BackgroundTemperature, BackgroundEmissivity, BackgroundWindow); break;
-                        case DataCode.Mean: val.MeanTemp = (float)mCyclopsCorrection.CorrectTempForBackground(val.MeanTemp, BackgroundTemperature, BackgroundEmissivity, BackgroundWindow); break;
-                        case DataCode.Max: val.MaxTemp = (float)mCyclopsCorrection.CorrectTempForBackground(val.MaxTemp, BackgroundTemperature, BackgroundEmissivity, BackgroundWindow); break;
-                        case DataCode.Min: val.MinTemp = (float)mCyclopsCorrection.CorrectTempForBackground(val.MinTemp, BackgroundTemperature, BackgroundEmissivity, BackgroundWindow); break;
+                        case DataCode.Average: val.MeanTemp = (float)mCyclopsCorrection.CorrectTempForBackground(val.MeanTemp, BackgroundTemperature, BackgroundEmissivity, BackgroundWindow); break;
+                        case DataCode.Peak: val.MaxTemp = (float)mCyclopsCorrection.CorrectTempForBackground(val.MaxTemp, BackgroundTemperature, BackgroundEmissivity, BackgroundWindow); break;
+                        case DataCode.Valley: val.MinTemp = (float)mCyclopsCorrection.CorrectTempForBackground(val.MinTemp, BackgroundTemperature, BackgroundEmissivity, BackgroundWindow); break;
                     }
                 }
             }
@@ -1114,10 +1115,10 @@ namespace CyclopsLogger
             MeanValue = (float)data.MeanValue;
             // Only save when trigger pressed
             if (!LoggerSettings.IsTriggerPressedDataSaved &&
-                val.ByteCode != PacketCode.Trigger1Pressed &&
-                    val.ByteCode != PacketCode.Trigger2Pressed)
+                val.ByteCode != PacketCode.ClassicHold &&
+                    val.ByteCode != PacketCode.AdvancedPacket)
             {
-                // With IsTriggerPressedDataSaved off, only Trigger1Pressed and Trigger2Pressed
+                // With IsTriggerPressedDataSaved off, only release packets (ClassicHold, AdvancedPacket)
                 // packets pass; with it on, every packet is stored. Skipped packets have still
                 // updated the live values above.
                 return ret;
@@ -1729,36 +1730,37 @@ namespace CyclopsLogger
         }
 
         /// <summary>
-        /// Rebuilds Max, Min and Mean for every entry, walking from index 0 (the newest) toward the
-        /// oldest. Each entry gets the statistics of itself and the entries before it in the list.
-        /// The walk starts from max -1 and min 99999. If every reading is at or below -1, MaxValue
-        /// stays -1; if every reading is at or above 99999, MinValue stays 99999. mMeanSum becomes
-        /// the total, and mMeanSumCount is left as it was.
+        /// Rebuilds Max, Min and Mean for every entry, walking from the oldest entry (the end of
+        /// the list) toward the newest at index 0. Each entry gets the statistics of itself and the
+        /// older entries. The walk starts from max -1 and min 99999. If every reading is at or below
+        /// -1, MaxValue stays -1; if every reading is at or above 99999, MinValue stays 99999.
+        /// mMeanSum becomes the total and mMeanSumCount the number of entries.
         /// </summary>
         private void RefreshMeasurementStats()
         {
             float min = 99999, max = -1, mean = 0;
             double sum = 0;
             int count = 0;
-            foreach(Measurement v in _measurementList)
+            foreach(Measurement v in _measurementList.Reverse())
             {
-                if(_measurementList[count].CurrentValue > max)
+                if(v.CurrentValue > max)
                 {
-                    max = _measurementList[count].CurrentValue;
+                    max = v.CurrentValue;
                 }
-                _measurementList[count].MaxValue = max;
+                v.MaxValue = max;
 
-                if(_measurementList[count].CurrentValue < min)
+                if(v.CurrentValue < min)
                 {
-                    min = _measurementList[count].CurrentValue;
+                    min = v.CurrentValue;
                 }
-                _measurementList[count].MinValue = min;
+                v.MinValue = min;
 
-                sum += _measurementList[count].CurrentValue;
-                _measurementList[count].MeanValue = (float)(sum / (count+1));
+                sum += v.CurrentValue;
+                v.MeanValue = (float)(sum / (count+1));
                 count++;
             }
             mMeanSum = sum;
+            mMeanSumCount = count;
         }
 
         /// <summary>
@@ -2501,11 +2503,12 @@ namespace CyclopsLogger
         /// <summary>
         /// Disconnects the current device and starts over with a fresh CyclopsDevice, hooking the
         /// same three events. The device list is emptied and the mode returns to Live.
+        /// The old device is disposed; MainWindow disposes the current one on closing.
         /// </summary>
         internal void InitialiseNewSearch()
         {
             if(m_Cyclops != null)
-                m_Cyclops.Disconnect();
+            { m_Cyclops.Disconnect(); m_Cyclops.Dispose(); }
             m_Cyclops = new CyclopsDevice(false);
             m_Cyclops.ConfigChangedEvent += new CyclopsDevice.ConfigChangedDelegate(m_Cyclops_ConfigChangedEvent);
             m_Cyclops.mCyclopsData.PropertyChanged += new PropertyChangedEventHandler(mCyclopsData_PropertyChanged);

@@ -1,5 +1,4 @@
 using Aga.Controls.Tree;
-using CyclopsLogger.Events;
 using System;
 using System.Collections.Generic;
 using System.Linq;

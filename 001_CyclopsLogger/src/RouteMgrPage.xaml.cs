@@ -5,8 +5,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Xml.Linq;
 using System.Windows.Forms;
-using MasterDevices.SDK;
-using EZLocalize;
 
 namespace CyclopsLogger
 {

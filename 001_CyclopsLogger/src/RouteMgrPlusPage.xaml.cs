@@ -297,12 +297,17 @@ namespace CyclopsLogger
                     int i = item.Items.IndexOf(ri);
                     if (i >= 0)
                     {
-                        // Only site rows are handled here. The parent gets a new UID and loses its
+                        // The site is removed from its route. The parent gets a new UID and loses its
                         // slot, the same as when a site is added.
+                        item.Items.RemoveAt(i);
                         item.UidString = item.CreateUidString();
                         item.CyclopsRouteSlot = 0;
                     }
                 }
+            }
+            else if (ri != null)
+            {
+                data.Remove(ri);
             }
         }
 

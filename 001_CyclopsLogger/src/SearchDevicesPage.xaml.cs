@@ -215,7 +215,7 @@ namespace CyclopsLogger
             }
 
             // Check there has not been any request to close the thread.
-            m_EventStopThread.WaitOne(0, true);
+            if (m_EventStopThread.WaitOne(0, true)) return;
 
             // Set searching progress to false.
             Dispatcher.Invoke(

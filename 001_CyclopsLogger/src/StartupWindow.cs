@@ -2,7 +2,6 @@ using System;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Threading;
-using LandInstruments.SST.LicenseValidator;
 using System.Diagnostics;
 using System.Reflection;
 
@@ -30,33 +29,32 @@ namespace CyclopsLogger
 
         
 
-            tbLicenseState.Visibility = System.Windows.Visibility.Hidden;
 
-            mLicenseState = LicenseState.ValidLicense;
+            mLicenseState = mLicenseValidator.LoadAndValidateLicenseInfomation("SpotViewer", "C:\\Example Vendor\\Cyclops Logger\\License.xml");
        
 
             switch (mLicenseState)
             {
-                case LicenseState.Unknown:
+                case LicenseState.Error:
                     {
                         // TryFindResource gives null for a missing key, and a null string adds
                         // nothing to the concatenations.
                         tbLicenseState.Text = (string)TryFindResource("LicenseValidationErrorStr");
                         break;
                     }
-                case LicenseState.ExpiredLicense:
+                case LicenseState.Expired:
                     {
                         
                         tbLicenseState.Text = (string)TryFindResource("LicenseExpiredStr");
                         break;
                     }
-                case LicenseState.ValidLicense:
+                case LicenseState.Valid:
                     {
                         
                         tbLicenseState.Text = (string)TryFindResource("LicensedToStr") + " " + mLicenseValidator.FirstName + " " + mLicenseValidator.LastName;
                         break;
                     }
-                case LicenseState.TrialLicense:
+                case LicenseState.InTrial:
                     {
                         tbLicenseState.Text = (string)TryFindResource("TrialExpiresStr") + " " + mLicenseValidator.RemainingTrialDays.ToString()+ " " + (string)TryFindResource("DaysStr") + " (" + mLicenseValidator.RemainingTrialHours.ToString()+ " " + (string)TryFindResource("HoursStr") + ")";
                         break;
@@ -84,7 +82,7 @@ namespace CyclopsLogger
             // Stopping the timer first keeps a later tick from setting DialogResult again on a
             // closed window.
             mTimer.Stop();
-            if (mLicenseState == LicenseState.ExpiredLicense)
+            if (mLicenseState == LicenseState.Expired)
             {
                 // Setting DialogResult closes a window shown with ShowDialog. It throws if the
                 // window was not shown as a dialog.
@@ -104,7 +102,7 @@ namespace CyclopsLogger
             timer.Stop();
             timer.Tick -= new EventHandler(TimerTick);
 
-            if (mLicenseState == LicenseState.ExpiredLicense)
+            if (mLicenseState == LicenseState.Expired)
             {
                 DialogResult = false;
             }

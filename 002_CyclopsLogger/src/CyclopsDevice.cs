@@ -88,6 +88,7 @@ namespace CyclopsLogger
         {
             Bluetooth,
             Serial,
+            BLE,
         };
         enum CyclopsCode
         {
@@ -487,7 +488,7 @@ namespace CyclopsLogger
                     rxByts = rxByts + recvd;
                     try
                     {
-                        tempBuff += Encoding.Default.GetString(m_rxbuff, 0, rxByts);
+                        tempBuff += Encoding.Default.GetString(m_rxbuff, 0, recvd);
                     }
                     catch (Exception)
                     {
@@ -508,7 +509,7 @@ namespace CyclopsLogger
                         {
                             // Leading NULs left over from the split are stripped so that the first
                             // character is the type code HandleMessage switches on.
-                            while (splitMsgs[j].StartsWith("\0"))
+                            while (splitMsgs[j].StartsWith("\0", StringComparison.Ordinal))
                             {
                                 splitMsgs[j] = splitMsgs[j].Remove(0, 1);
                             }
@@ -555,7 +556,7 @@ namespace CyclopsLogger
                             // are not cached.
                             if (m_LoggerMemoryDownloadInProgress &&
                                 !item.StartsWith("R") &&
-                                !item.StartsWith("\0") && 
+                                !item.StartsWith("\0", StringComparison.Ordinal) && 
                                 (item.Length > 1 && !mLoggerIsInSecondsPostMode))
                             {
                                 _logMessagesReceived++;
@@ -621,7 +622,7 @@ namespace CyclopsLogger
             resp = resp.Trim();
             resp = resp.TrimStart('?');
             string trimIndicator = "\0";
-            while (resp.StartsWith(trimIndicator))
+            while (resp.StartsWith(trimIndicator, StringComparison.Ordinal))
                 resp = resp.Remove(resp.IndexOf(trimIndicator), trimIndicator.Length);
 
             string[] spaceSplit = resp.Split(new char[] { ',', ' ' });
@@ -1799,6 +1800,12 @@ namespace CyclopsLogger
 
                 if (mCommuncationsStream != null)
                 {
+                    // "*" is the acknowledgement sent back to the device and expects no reply.
+                    // Waiting on it would block the queue until the timeout.
+                    if (!message.Contains("*"))
+                    {
+                        IsWaitingResponse = true; // Cleared to send more messages by the Rx thread
+                    }
 
                     if (iDelayTime > 0) // Send with delay in between bytes
                     {
@@ -1828,13 +1835,6 @@ namespace CyclopsLogger
                         {
                             mCyclopsData.IsConnected = false;
                         }
-                    }
-
-                    // "*" is the acknowledgement sent back to the device and expects no reply.
-                    // Waiting on it would block the queue until the timeout.
-                    if (!message.Contains("*"))
-                    {
-                        IsWaitingResponse = true; // Cleared to send more messages by the Rx thread
                     }
 
                     if (message.Contains("DRE"))

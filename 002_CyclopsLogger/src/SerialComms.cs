@@ -98,8 +98,6 @@ namespace CyclopsLogger
             try
             {
                 SerialPort port = new SerialPort(portID, baud, parity, databits, stopbits);
-                // Sets how many bytes must arrive before the DataReceived event fires.
-                port.ReceivedBytesThreshold = 2;
                 if (!port.IsOpen) {
                     port.ReadTimeout = 1000;
                     port.WriteTimeout = 500;

@@ -258,6 +258,7 @@ namespace CyclopsLogger
                 else
                 {
                     //File exist but still need to check if this application was accessed for the first time or not
+                    _applicationUsageConfig = ApplicationUsageConfiguration.LoadFromFile(_keyFilePath);
                     bool groupExists = true;
                     
                     foreach (SSTApplicationUsageDataType data in _applicationUsageConfig.ApplicationUsageData)
