@@ -141,6 +141,22 @@ namespace CyclopsLogger.Tests
         }
 
         [Fact]
+        public void SendRoute_StoresTheRouteOnTheInstrument()
+        {
+            using (SimulatedInstrument sim = new SimulatedInstrument())
+            using (DeviceUnderTest dut = DeviceUnderTest.ConnectBluetooth())
+            {
+                // The commands RouteMgrPlusPage sends for a route with one site in slot 4.
+                dut.Device.SendRouteLocation("DRE,4");
+                dut.Device.SendRouteLocation("ERI,4,TANK0004");
+                dut.Device.SendRouteLocation("ERL,4,00,L001,095,1,0900");
+                dut.Device.GetCyclopsRouteInfo(4);
+                Assert.True(WaitFor(() => dut.Device.mCyclopsData.RouteID4 == "TANK0004"),
+                    "route 4 not read back: '" + dut.Device.mCyclopsData.RouteID4 + "'");
+            }
+        }
+
+        [Fact]
         public void SimulationMode_RemoteTriggerGivesReadingWithoutInstrument()
         {
             using (DeviceUnderTest dut = new DeviceUnderTest(simulator: true))
