@@ -10,9 +10,10 @@ namespace CyclopsLogger
     /// </summary>
     public partial class ChartSettingsPage : Page
     {  
-        public ChartSettingsPage()
+        public ChartSettingsPage(MyViewModel ViewModel)
         {
             InitializeComponent(); 
+            DataContext = ViewModel;
         } 
          
 
@@ -22,7 +23,7 @@ namespace CyclopsLogger
         }
 
         /// <summary>
-        /// Like Cancel, this only returns to the previous page; nothing is applied or saved here.
+        /// Like Cancel, this only returns to the previous page; the check boxes apply as they change.
         /// </summary>
         private void btnOK_Click(object sender, RoutedEventArgs e)
         {

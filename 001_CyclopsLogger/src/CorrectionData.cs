@@ -5,8 +5,9 @@ namespace CyclopsLogger
     /// <summary>
     /// The energy/temperature tables for each Cyclops model, one entry per 1 °C from
     /// MinTemperature to MaxTemperature. Each entry is the Planck spectral radiance at the
-    /// model's wavelength, scaled so the top entry is 4,000,000,000. Each range starts where
-    /// consecutive entries still differ by at least one, so the table is strictly rising.
+    /// model's wavelength, scaled so the top entry is 4,000,000,000. Each range is the model's
+    /// measuring span, given on its class below; over it consecutive entries differ by at least
+    /// five, so the table is strictly rising.
     /// </summary>
     internal static class PlanckTable
     {

@@ -112,12 +112,6 @@ namespace CyclopsLogger
             m_Cyclops.NewDataEvent += m_Cyclops_NewData;
             m_DelegateAddValue = new DelegateAddValue(AddValue);
 
-            mTriggerTimer = new DispatcherTimer();
-            mTriggerTimer.Tick += mTriggerTimer_Tick;
-
-            mStartupTimer = new DispatcherTimer();
-            mStartupTimer.Tick += mStartupTimer_Tick;
-
             InitialiseChart();
             ShowConnecting();
         }
@@ -284,6 +278,12 @@ namespace CyclopsLogger
             m_ViewModel.PropertyChanged += viewModel_PropertyChanged;
             m_ViewModel.ReadStoredDataEvent += m_ViewModel_ReadStoredDataEvent;
 
+            mTriggerTimer = new DispatcherTimer();
+            mTriggerTimer.Tick += mTriggerTimer_Tick;
+
+            mStartupTimer = new DispatcherTimer();
+            mStartupTimer.Tick += mStartupTimer_Tick;
+
         }
 
         void m_ViewModel_ReadStoredDataEvent()
@@ -295,6 +295,13 @@ namespace CyclopsLogger
 
         void viewModel_PropertyChanged(object sender, PropertyChangedEventArgs e)
         {
+            // Changes raised on the device's receive thread are handled on the page's UI thread.
+            if (!Dispatcher.CheckAccess())
+            {
+                Dispatcher.Invoke(new PropertyChangedEventHandler(viewModel_PropertyChanged), sender, e);
+                return;
+            }
+
             switch (e.PropertyName)
             {
                 // List changes do not redraw here; the chart is rebuilt by ReadStoredDataEvent,
@@ -529,7 +536,7 @@ namespace CyclopsLogger
                 // Open document 
                 string filename = dlg.FileName;
                 // A cancelled dialog leaves the current path and data untouched.
-                m_ViewModel.FilePathAndName = filename;
+                m_ViewModel.CurrentFilePathName = filename;
 
 
                 m_ViewModel.ReadValuesFromFile(filename);
@@ -649,7 +656,7 @@ namespace CyclopsLogger
             }
             else
             {
-                NavigationService.Navigate(new RouteMgrPlusPage(m_Cyclops,m_ViewModel));
+                NavigationService.Navigate(new RouteMgrPlusPage(m_ViewModel.Cyclops,m_ViewModel));
             }
 
         }
@@ -700,11 +707,14 @@ namespace CyclopsLogger
             else
             {
                 // Offers a generated file name; data is saved only if the dialog is confirmed, to
-                // the path it returns.
+                // the path it returns, or to a new file in the format of its XML or CSV button.
                 ConfirmSaveWindow win = new ConfirmSaveWindow(m_ViewModel.CreateNewFileName());
                 if (win.ShowDialog() == true)
                 {
-                    m_ViewModel.SaveCurrentDataToFile(win.Path);
+                    if (win.SaveXML || win.SaveCSV)
+                        m_ViewModel.SaveCurrentDataToFile(win.SaveXML);
+                    else
+                        m_ViewModel.SaveCurrentDataToFile(win.Path);
                 }
             }
 
@@ -750,7 +760,7 @@ namespace CyclopsLogger
 
         private void btnChartSettings_Click(object sender, RoutedEventArgs e)
         {
-            NavigationService.Navigate(new ChartSettingsPage());
+            NavigationService.Navigate(new ChartSettingsPage(m_ViewModel));
 
         }
 

@@ -85,9 +85,13 @@ namespace CyclopsLogger
         /// </summary>
         void m_Cyclops_MemoryDownloadCompleted()
         {
-            // An empty stored array (every slot null) ends here, leaving DownloadFileName and the
-            // device memory untouched.
-            if (m_Cyclops.mCyclopsStoredData.Count(c => c != null) <= 0) return; // this means no data was found
+            // An empty stored array (every slot null) ends here with DownloadFileName cleared, so
+            // no earlier download is opened, and the device memory untouched.
+            if (m_Cyclops.mCyclopsStoredData.Count(c => c != null) <= 0) // this means no data was found
+            {
+                DownloadFileName = string.Empty;
+                return;
+            }
 
             ObservableCollection<Measurement> DataList = new ObservableCollection<Measurement>();
             // Walks the stored array backwards, so DataList is in reverse device order and
@@ -768,9 +772,10 @@ namespace CyclopsLogger
 
 
 
-            if (m_Cyclops.mCyclopsData.IsCyclopsLType) m_Cyclops.RemoteTrigger();
+            // The window opens before the trigger, as a simulated reading arrives at once.
             mTimedModeAcquireTime = DateTime.Now;
             mTimeModeWindowActive = true;
+            if (m_Cyclops.mCyclopsData.IsCyclopsLType) m_Cyclops.RemoteTrigger();
         }
 
         public int TimedModeInterval
@@ -1232,7 +1237,7 @@ namespace CyclopsLogger
                     CsvFileDataCollection.Clear();
                 }
                 FilePathAndName = FilePathAndName.Replace(".xml", ".csv");
-                CsvFileDataCollection.Add(measurement);
+                CsvFileDataCollection.Insert(0, measurement);
                 SerializeMeasurementsCSV(CsvFileDataCollection, FilePathAndName);
             }
 
@@ -1939,15 +1944,15 @@ namespace CyclopsLogger
         }
 
         /// <summary>
-        /// Does nothing when the license is expired. The format comes from the argument instead of
-        /// IsSaveFormatXML.
+        /// Does nothing when the license is expired. The format, and the new file's extension, come
+        /// from the argument instead of IsSaveFormatXML.
         /// </summary>
         internal void SaveCurrentDataToFile(bool IsXmlFormat)
         {
             if (!IsLicenseExpired)
             {
                 CreateNewDataFile();
-                SaveValuesToFile(_measurementList, FilePathAndName, IsXmlFormat);
+                SaveValuesToFile(_measurementList, IsXmlFormat ? FilePathAndName.Replace(".csv", ".xml") : FilePathAndName, IsXmlFormat);
             }
         }
 

@@ -16,12 +16,14 @@ namespace DalneTec.SST.Common
         {
             using (FileStream stream = File.OpenRead(path))
             {
-                return (LicenseConfiguration)new XmlSerializer(typeof(LicenseConfiguration)).Deserialize(stream);
+                // A nil root reads as a configuration with no key, so the trial decides.
+                return (LicenseConfiguration)new XmlSerializer(typeof(LicenseConfiguration)).Deserialize(stream) ?? new LicenseConfiguration();
             }
         }
 
         public void SaveToFile(string path)
         {
+            Directory.CreateDirectory(Path.GetDirectoryName(path));
             using (FileStream stream = File.Create(path))
             {
                 new XmlSerializer(typeof(LicenseConfiguration)).Serialize(stream, this);

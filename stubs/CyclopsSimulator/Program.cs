@@ -100,7 +100,7 @@ namespace CyclopsSimulator
                         break;
                     case "RIF":
                         // family, software version, calibration date
-                        lines.Add("RIF,B,L1X2,14/02/24");
+                        lines.Add("RIF,B,L1X2,140224");
                         break;
                     case "REW":
                         lines.Add(string.Format(Inv, "REW,{0:000},{1},{2:0000}", mEmissivity, mWindowEnabled ? 1 : 0, mWindow));

@@ -218,7 +218,7 @@ namespace CyclopsLogger.Tests
             {
                 // This instrument answers as soon as it has a command's name, while the program is
                 // still writing the rest of the line.
-                peer.Replies["RIF"] = "RIF,B,L1X2,14/02/24";
+                peer.Replies["RIF"] = "RIF,B,L1X2,140224";
                 peer.Replies["RRI"] = "RRI,1,PROMPT0001";
                 peer.Replies["REW"] = "REW,087,0,0912";
                 peer.Replies["ERL"] = "ERL,OK";
@@ -242,7 +242,7 @@ namespace CyclopsLogger.Tests
             Assert.True(data.IsCyclopsLType);
             Assert.Equal(CyclopsDevice.CyclopsTypes.C100, data.CyclopsType);
             Assert.Equal("L1X2", data.SoftwareVersion);
-            Assert.Equal("14/02/24", data.CalibrationDate);
+            Assert.Equal("140224", data.CalibrationDate);
             Assert.True(data.CyclopsSupports9Routes);
             Assert.Equal(0.95f, data.Emissivity, 4);
             Assert.True(data.IsWindowCompEnabled);

@@ -13,7 +13,9 @@ namespace CyclopsLogger.Tests
         private const string AppName = "LicenseTestsApp";
         private readonly string mStoreDir = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + @"\Windows\";
         private readonly string mStorePath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + @"\Windows\appdata.xml";
-        private readonly string mLicensePath = Path.Combine(Path.GetTempPath(), "LicenseTests_" + Guid.NewGuid().ToString("N") + ".xml");
+        // The licence file's folder doesn't exist until the validator makes it, as on a first run.
+        private readonly string mLicenseDir = Path.Combine(Path.GetTempPath(), "LicenseTests_" + Guid.NewGuid().ToString("N"));
+        private string mLicensePath => Path.Combine(mLicenseDir, "License.xml");
         private readonly bool mStoreDirExisted;
 
         public LicenseTests()
@@ -25,7 +27,8 @@ namespace CyclopsLogger.Tests
         public void Dispose()
         {
             File.Delete(mStorePath);
-            File.Delete(mLicensePath);
+            if (Directory.Exists(mLicenseDir))
+                Directory.Delete(mLicenseDir, true);
             if (!mStoreDirExisted && Directory.Exists(mStoreDir))
                 Directory.Delete(mStoreDir);
         }
@@ -54,12 +57,23 @@ namespace CyclopsLogger.Tests
                 .ApplicationUsageData.Single(d => d.ApplicationName == AppName);
             Assert.True((DateTime.Now - entry.FirstUsageDate).TotalMinutes < 5);
             Assert.Equal(0, entry.NoOfHoursRun);
+            Assert.True(File.Exists(mLicensePath));
         }
 
         [Fact]
         public void StoreEntryOlderThan30Days_IsExpired()
         {
             WriteStore(DateTime.Now.AddDays(-31), 0, false);
+
+            Assert.Equal(LicenseState.Expired, new LicenseValidator().LoadAndValidateLicenseInfomation(AppName, mLicensePath));
+        }
+
+        [Fact]
+        public void NilRootLicenceFile_ExpiredTrialStaysExpired()
+        {
+            WriteStore(DateTime.Now.AddDays(-31), 0, false);
+            Directory.CreateDirectory(mLicenseDir);
+            File.WriteAllText(mLicensePath, "<?xml version=\"1.0\"?><LicenseConfiguration xsi:nil=\"true\" xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" />");
 
             Assert.Equal(LicenseState.Expired, new LicenseValidator().LoadAndValidateLicenseInfomation(AppName, mLicensePath));
         }
