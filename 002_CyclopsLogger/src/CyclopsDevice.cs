@@ -293,15 +293,16 @@ namespace CyclopsLogger
             if (deviceName.Contains("Bluetooth"))
             {
                 // Needs a prior DiscoverBTDevices call to fill m_DevicesDiscovered. A connect
-                // failure is swallowed inside ConnectToBTDevice, so true here only means a name
+                // failure is swallowed inside ConnectToBTDevice, so true here only means the name
                 // matched.
                 foreach (BluetoothDeviceInfo bDevice in m_DevicesDiscovered)
                 {
-                    if (bDevice.DeviceName.Contains(splitString[1]))
+                    if ("Bluetooth " + bDevice.DeviceName == deviceName)
                     {
                         ConnectToBTDevice(bDevice);
                         result = true;
                         mCyclopsData.ConnectionType = ConnectionTypes.Bluetooth;
+                        break;
                     }
                 }
             }
@@ -346,13 +347,17 @@ namespace CyclopsLogger
         }
 
         /// <summary>
-        /// Signals both threads to stop and waits up to one second for each. It returns even if
-        /// they have not finished.
+        /// Closes the links, signals both threads to stop and waits up to one second for each. It
+        /// returns even if they have not finished.
         /// </summary>
         public void Dispose()
         {
             if (m_BtClient != null)
                 m_BtClient.Dispose();
+            if (m_BTClient != null)
+                m_BTClient.Dispose();
+            if (mSerialComms != null)
+                mSerialComms.ClosePort();
             if (WatchdogTimer != null)
                 WatchdogTimer.Dispose();
 
@@ -450,6 +455,8 @@ namespace CyclopsLogger
             if(peerStream.CanTimeout)
                 peerStream.ReadTimeout = 5000;
             string tempBuff = string.Empty;
+            // Text after the last CRLF: the start of a line whose rest comes in a later read.
+            string nextLine = string.Empty;
             bool mLoggerIsInSecondsPostMode = false;
 
             while (true)
@@ -502,8 +509,9 @@ namespace CyclopsLogger
 
                         // Lines end in CRLF, sometimes followed by a NUL. Both forms are split on,
                         // and empty pieces are dropped, so back-to-back terminators yield no empty
-                        // messages.
-                        string[] splitMsgs = tempBuff.Split(new string[]{"\r\n\0", "\r\n"},StringSplitOptions.RemoveEmptyEntries);
+                        // messages. Only the complete lines are split; the rest waits in nextLine.
+                        nextLine = tempBuff.Substring(tempBuff.LastIndexOf("\r\n") + 2);
+                        string[] splitMsgs = tempBuff.Substring(0, tempBuff.Length - nextLine.Length).Split(new string[]{"\r\n\0", "\r\n"},StringSplitOptions.RemoveEmptyEntries);
 
                         for (int j = 0; j < splitMsgs.Length; j++)
                         {
@@ -573,7 +581,7 @@ namespace CyclopsLogger
                         rxByts = 0;
                         if (!mLoggerIsInSecondsPostMode)
                         {
-                            tempBuff = string.Empty;
+                            tempBuff = nextLine;
                         }
                         // Any complete line frees the send pump for the next command, except while
                         // a route delete is waiting for its final reply.
@@ -1223,7 +1231,7 @@ namespace CyclopsLogger
                                     if (mCyclopsData.SoftwareVersion.StartsWith("L"))
                                     {
                                         float version = 0;
-                                        if (float.TryParse(mCyclopsData.SoftwareVersion.Substring(1).Replace('X', '.'), out version) && version > 1)
+                                        if (float.TryParse(mCyclopsData.SoftwareVersion.Substring(1).Replace('X', '.'), numStyle, cultureInfo, out version) && version > 1)
                                         {
                                             mCyclopsData.CyclopsSupports9Routes = true;
                                         }
@@ -1693,19 +1701,22 @@ namespace CyclopsLogger
         {
             string message = str + "\r\n";
             Debug.WriteLine("Queue Msg: " + str);
-            // The send thread is started in the constructor. This check only restarts one that has
+            // The send thread is started in the constructor. This check only starts one that has
             // not yet run.
-            if (!m_SendThread.IsAlive)
+            if (m_SendThread.ThreadState == System.Threading.ThreadState.Unstarted)
             {
                 m_SendThread.Start();
             }
             // Identical "*" acknowledgements are collapsed, so a burst of readings queues at most
             // one pending ack. Other commands are always queued, even duplicates.
-            if ((str.Contains("*") && mSendMessageQueue.Contains(message)))
+            lock (mSendMessageQueue)
             {
-                return;
+                if ((str.Contains("*") && mSendMessageQueue.Contains(message)))
+                {
+                    return;
+                }
+                mSendMessageQueue.Enqueue(message);
             }
-            mSendMessageQueue.Enqueue(message);
         }
         private void StartSendThread()
         {
@@ -1744,7 +1755,8 @@ namespace CyclopsLogger
                     count = 0;
                     if (mSendMessageQueue.Count > 0)
                     {
-                            tempSendMessage = mSendMessageQueue.Dequeue().ToString();
+                            lock (mSendMessageQueue)
+                                tempSendMessage = mSendMessageQueue.Dequeue().ToString();
                             // A route delete keeps IsWaitingResponse set until the device answers
                             // with a 'D','R' line containing 'X'. This stops the next command
                             // going out in the middle of the delete.
@@ -2025,11 +2037,11 @@ namespace CyclopsLogger
             sendStr = sendStr + route.ToString() + ",";
             sendStr = sendStr + memorySlot.ToString() + ",";
             sendStr = sendStr + LocationID + ",";
-            // These values use the PC's culture formatting and bool.ToString ("True"/"False"),
-            // unlike EEW's integer fields.
-            sendStr = sendStr + emissivity.ToString() + ",";
+            // These values use a decimal point and bool.ToString ("True"/"False"), unlike EEW's
+            // integer fields.
+            sendStr = sendStr + emissivity.ToString(CultureInfo.InvariantCulture) + ",";
             sendStr = sendStr + windowCompEnable.ToString() + ",";
-            sendStr = sendStr + windowCompensation.ToString();
+            sendStr = sendStr + windowCompensation.ToString(CultureInfo.InvariantCulture);
             SendMessage(sendStr);
         }
 
@@ -2146,6 +2158,7 @@ namespace CyclopsLogger
                 if (m_BTClient != null)
                 {
                     m_BTClient.Close();
+                    m_BTClient = null;
                 }
             }
             mCyclopsData.IsConnected = false;

@@ -95,9 +95,10 @@ namespace CyclopsLogger
         /// <returns></returns>
         private SerialPort ConnectToPort(string portID, int baud = 57600, Parity parity = Parity.None, int databits = 8, StopBits stopbits = StopBits.One)
         {
+            SerialPort port = null;
             try
             {
-                SerialPort port = new SerialPort(portID, baud, parity, databits, stopbits);
+                port = new SerialPort(portID, baud, parity, databits, stopbits);
                 if (!port.IsOpen) {
                     port.ReadTimeout = 1000;
                     port.WriteTimeout = 500;
@@ -111,6 +112,9 @@ namespace CyclopsLogger
             }
             catch (Exception ex)
             {
+                // A port that opened before the probe failed is closed too.
+                if (port != null)
+                    port.Close();
             }
             return null;
         }

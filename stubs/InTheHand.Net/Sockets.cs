@@ -2,7 +2,8 @@
 // There is no Bluetooth here: the devices "in range" are the simulated instruments named by the
 // environment variable CYCLOPS_BT_DEVICES, as "Name=host:port" entries separated by ';'
 // (for example "CyclopsSim=127.0.0.1:5005"). Without it nothing is discovered. A connection is a
-// TCP connection to the named end point, and GetStream hands out its stream.
+// TCP connection to the named end point, and GetStream hands out its stream. As with a socket, a
+// closed client can't connect again.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -29,6 +30,7 @@ namespace InTheHand.Net.Sockets
 
         private TcpClient mTcp;
         private string mPin;
+        private bool mClosed;
 
         public BluetoothDeviceInfo[] DiscoverDevices(int maxDevices, bool authenticated, bool remembered, bool unknown, bool discoverableOnly)
         {
@@ -66,6 +68,8 @@ namespace InTheHand.Net.Sockets
 
         public void Connect(BluetoothEndPoint remoteEP)
         {
+            if (mClosed)
+                throw new ObjectDisposedException(GetType().FullName);
             TcpClient tcp = new TcpClient(remoteEP.Address.EndPoint.AddressFamily);
             tcp.Connect(remoteEP.Address.EndPoint);
             mTcp = tcp;
@@ -83,6 +87,7 @@ namespace InTheHand.Net.Sockets
             if (mTcp != null)
                 mTcp.Close();
             mTcp = null;
+            mClosed = true;
         }
 
         public void Dispose()

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -44,15 +45,23 @@ namespace CyclopsLogger.Tests
         public void Bluetooth_DiscoverAndConnect_ReadsConfiguration()
         {
             using (SimulatedInstrument sim = new SimulatedInstrument())
+            using (ScriptedInstrument other = new ScriptedInstrument(SimulatedInstrument.Name + " B"))
             using (DeviceUnderTest dut = new DeviceUnderTest())
             {
+                Environment.SetEnvironmentVariable("CYCLOPS_BT_DEVICES", sim.Setting + ";" + other.Setting);
                 List<string> found = dut.Device.DiscoverBTDevices();
-                Assert.Equal(new[] { "Bluetooth " + SimulatedInstrument.Name }, found);
+                Assert.Equal(new[] { "Bluetooth " + SimulatedInstrument.Name, "Bluetooth " + SimulatedInstrument.Name + " B" }, found);
                 Assert.True(dut.Device.Connect(found[0]));
                 dut.Device.GetCyclopsConfiguration();
                 AssertConfigurationRead(dut.Device);
                 Assert.Equal(CyclopsDevice.ConnectionTypes.Bluetooth, dut.Device.mCyclopsData.ConnectionType);
                 Assert.True(dut.Device.mCyclopsData.IsConnected);
+                Assert.False(other.HasCaller, "connected to the other instrument whose name starts alike");
+
+                // After a disconnect the same instrument connects again.
+                dut.Device.Disconnect();
+                Assert.True(dut.Device.Connect(found[0]));
+                Assert.True(WaitFor(() => dut.Device.mCyclopsData.IsConnected), "no reconnect");
             }
         }
 
@@ -188,6 +197,11 @@ namespace CyclopsLogger.Tests
                 peer.SendRaw("+05");
                 peer.Send("17.3");
                 Assert.Equal(517.3, dut.NextReading().InstantTemp, 3);
+                // So is the start of a line read together with the line before it.
+                peer.SendRaw("B4CI+0518.1\r\nB4CI+05");
+                peer.Send("19.2");
+                Assert.Equal(518.1, dut.NextReading().InstantTemp, 3);
+                Assert.Equal(519.2, dut.NextReading().InstantTemp, 3);
 
                 // "_" in the value: out of range, recorded with zeroed statistics.
                 peer.Send("B4CI+______");
@@ -231,6 +245,32 @@ namespace CyclopsLogger.Tests
                 dut.Device.ReadCyclopsEmissivityWindow();
                 Assert.True(WaitFor(() => Math.Abs(dut.Device.mCyclopsData.Emissivity - 0.87f) < 1e-4, 5000),
                     "the command after a prompt reply was not sent");
+            }
+        }
+
+        [Fact]
+        public void SetLocationInfo_SendsDecimalPointsWhateverTheCulture()
+        {
+            using (ScriptedInstrument peer = new ScriptedInstrument())
+            using (DeviceUnderTest dut = new DeviceUnderTest())
+            {
+                Assert.True(dut.Device.Connect(dut.Device.DiscoverBTDevices().Single()));
+                peer.Accept();
+                peer.Send("B0CI");
+                Assert.True(WaitFor(() => dut.Device.mCyclopsData.IsConnected), "heartbeat did not connect");
+
+                CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+                Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+                try
+                {
+                    dut.Device.SetCyclopsLocationInfo(2, 3, "L007", 0.95f, true, 0.85f);
+                }
+                finally
+                {
+                    Thread.CurrentThread.CurrentCulture = culture;
+                }
+                Assert.True(WaitFor(() => peer.Commands.Contains("ERL,2,3,L007,0.95,True,0.85")),
+                    "sent: " + string.Join(" | ", peer.Commands));
             }
         }
 
@@ -334,11 +374,21 @@ namespace CyclopsLogger.Tests
             readonly TcpListener mListener = new TcpListener(IPAddress.Loopback, 0);
             TcpClient mClient;
 
-            public ScriptedInstrument()
+            public ScriptedInstrument(string name = Name)
             {
                 mListener.Start();
-                Environment.SetEnvironmentVariable("CYCLOPS_BT_DEVICES", Name + "=127.0.0.1:" + ((IPEndPoint)mListener.LocalEndpoint).Port);
+                Setting = name + "=127.0.0.1:" + ((IPEndPoint)mListener.LocalEndpoint).Port;
+                Environment.SetEnvironmentVariable("CYCLOPS_BT_DEVICES", Setting);
             }
+
+            /// <summary>This instrument's entry in CYCLOPS_BT_DEVICES.</summary>
+            public readonly string Setting;
+
+            /// <summary>Whether the program has connected and not yet been accepted.</summary>
+            public bool HasCaller { get { return mListener.Pending(); } }
+
+            /// <summary>The command lines received.</summary>
+            public readonly ConcurrentQueue<string> Commands = new ConcurrentQueue<string>();
 
             public void Accept()
             {
@@ -364,6 +414,8 @@ namespace CyclopsLogger.Tests
                             char c = (char)buffer[i];
                             if (c == '\r' || c == '\n')
                             {
+                                if (command.Length > 0)
+                                    Commands.Enqueue(command.ToString());
                                 command.Clear();
                                 continue;
                             }
@@ -414,6 +466,8 @@ namespace CyclopsLogger.Tests
         {
             public const string Name = "CyclopsSim";
             public string SerialPortName { get; private set; }
+            /// <summary>This instrument's entry in CYCLOPS_BT_DEVICES.</summary>
+            public readonly string Setting;
             readonly Process mSim;
             Process mSocat;
             string mSimEnd;
@@ -430,7 +484,8 @@ namespace CyclopsLogger.Tests
                     Task<string> first = mSim.StandardOutput.ReadLineAsync();
                     if (!first.Wait(Timeout) || first.Result == null || !first.Result.StartsWith("tcp "))
                         throw new InvalidOperationException("simulator did not start");
-                    Environment.SetEnvironmentVariable("CYCLOPS_BT_DEVICES", Name + "=127.0.0.1:" + first.Result.Substring(4));
+                    Setting = Name + "=127.0.0.1:" + first.Result.Substring(4);
+                    Environment.SetEnvironmentVariable("CYCLOPS_BT_DEVICES", Setting);
                 }
                 catch
                 {
