@@ -20,7 +20,9 @@ namespace GraphControls
             get { return _graphVisual; }
             set
             {
-                // Setting again adds the new visual without removing the one it replaces.
+                // Setting again removes the visual it replaces before adding the new one.
+                RemoveVisualChild(_graphVisual);
+                RemoveLogicalChild(_graphVisual);
                 _graphVisual = value;
                 AddVisualChild(_graphVisual);
                 AddLogicalChild(_graphVisual);
@@ -32,6 +34,8 @@ namespace GraphControls
             get { return _backVisual; }
             set
             {
+                RemoveVisualChild(_backVisual);
+                RemoveLogicalChild(_backVisual);
                 _backVisual = value;
                 AddVisualChild(_backVisual);
                 AddLogicalChild(_backVisual);
@@ -43,6 +47,8 @@ namespace GraphControls
             get { return _overlayVisual; }
             set
             {
+                RemoveVisualChild(_overlayVisual);
+                RemoveLogicalChild(_overlayVisual);
                 _overlayVisual = value;
                 AddVisualChild(_overlayVisual);
                 AddLogicalChild(_overlayVisual);

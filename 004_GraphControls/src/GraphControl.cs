@@ -259,7 +259,10 @@ namespace GraphControls
             get { return _graphData; }
             set
             {
+                _graphData.CollectionChanged -= _graphData_CollectionChanged;
                 _graphData = value;
+                _graphData.CollectionChanged += _graphData_CollectionChanged;
+                _graphData_CollectionChanged(_graphData, new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset));
                 DrawGraph();
             }
         }
@@ -319,7 +322,7 @@ namespace GraphControls
         private bool _autoScale = true;
         private Boolean _antiAlias = true;
 
-        private Thickness _graphBorders = new Thickness(60, 5, 5, 35);
+        private Thickness _graphBorders = new Thickness(56, 5, 5, 35);
         private Brush _graphBrushBackground = Brushes.DarkGray;
         private Brush _graphBrushPoints = Brushes.Yellow;
         private Brush _graphBrushLine = Brushes.WhiteSmoke;
@@ -660,9 +663,9 @@ namespace GraphControls
             }
 
             // The data bounds are left at their MaxValue/MinValue sentinels when there are no
-            // series. The method returns before scales are recomputed, so the previous view
-            // remains.
-            if (_graphData.Count == 0) return;
+            // visible series. The method returns before scales are recomputed, so the previous
+            // view remains.
+            if (!_graphData.Any(g => g.Visible)) return;
 
             if (TimeMode)
             {
@@ -674,10 +677,11 @@ namespace GraphControls
 
 
 
-            // Data bounds are truncated to integers, and Y is widened by about 1 on each side. For
+            // Data X bounds are rounded out to integers (time mode keeps its truncated minimum) and
+            // span at least 1. Y is truncated to integers and widened by about 1 on each side. For
             // example, Y data in 3.4..7.8 becomes 2..8.
-            _dataMinX = (int)_dataMinX;
-            _dataMaxX = (int)_dataMaxX;
+            _dataMinX = TimeMode ? (int)_dataMinX : Math.Floor(_dataMinX);
+            _dataMaxX = Math.Max(Math.Ceiling(_dataMaxX), _dataMinX + 1);
             _dataMinY = (int)(_dataMinY - 1);
             _dataMaxY = (int)(_dataMaxY + 1);
 
@@ -686,10 +690,10 @@ namespace GraphControls
             if (_graphMinX < _dataMinX | _graphMinY < _dataMinY | _graphMaxX > _dataMaxX | _graphMaxY > _dataMaxY) _autoScale = true;
 
 
-            // The view is reset to the data bounds when autoscaling, or when not zoomed and no
-            // zoom animation is running. The second condition keeps the zoom-out animation's
-            // interpolated bounds from being overwritten mid-flight.
-            if (_autoScale | (_zoomLevel == 0 & _zoomAnimTimer.IsEnabled == false))
+            // The view is reset to the data bounds only when autoscaling; otherwise the zoomed,
+            // panned or explicitly set bounds are kept. A finished zoom-out turns autoscale back
+            // on.
+            if (_autoScale)
             {
                 //reset flag
                 _zoomLevel = 0;
@@ -1475,6 +1479,8 @@ namespace GraphControls
             if (_zoomPanActive)
             {
                 _zoomPanActive = false;
+                _hScrollDrag = false;
+                _vScrollDrag = false;
             }
             
 
@@ -1580,6 +1586,7 @@ namespace GraphControls
                 _zoomAnimTime.Stop();
                 _zoomAnimTimer.Stop();
                 _zoomBoxActive = false;
+                if (_zoomLevel == 0) _autoScale = true;
 
                 animfinish = true;
             }
@@ -1612,9 +1619,9 @@ namespace GraphControls
 
 
                     DrawZoomBox();
-                    // A zoom box 6 px wide or narrower is treated as a click and zooms back out to
-                    // the data bounds. A wider one zooms to the box.
-                    if (_zoomBoxRect.Width > 6)
+                    // A zoom box 6 px wide or narrower, or with no height, is treated as a click and
+                    // zooms back out to the data bounds. A wider one zooms to the box.
+                    if (_zoomBoxRect.Width > 6 & _zoomBoxRect.Height > 0)
                     {
                         _autoScale = false;
                         _zoomToMinX = _graphMinX + ((_zoomBoxRect.X - _graphLeftBorder) / _graphScaleX);

@@ -2,6 +2,7 @@ using System;
 using System.Windows.Media;
 using System.Windows.Controls;
 using System.Collections.ObjectModel;
+using System.Collections.Specialized;
 using System.ComponentModel;
 using System.Windows;
 
@@ -27,12 +28,9 @@ namespace GraphControls
         {
             SeriesName = "Data";
             Visible = true;
+            // The SeriesData setter hooks the collection, so any add, remove, replace or reset of
+            // the points raises a SeriesData change.
             SeriesData = new ObservableCollection<GraphDataPoint>();
-            // Any add, remove, replace or reset of the points raises a SeriesData change.
-            SeriesData.CollectionChanged += (s, e) =>
-            {
-                Notify("SeriesData");
-            };
         }
 
         public GraphDataSeries(string Name)
@@ -40,10 +38,6 @@ namespace GraphControls
             SeriesName = Name;
             Visible = true;
             SeriesData = new ObservableCollection<GraphDataPoint>();
-            SeriesData.CollectionChanged += (s, e) =>
-            {
-                Notify("SeriesData");
-            };
         }
 
         protected void Notify(string propName)
@@ -220,8 +214,16 @@ namespace GraphControls
             get { return _dataSet; }
             set
             {
+                if (_dataSet != null) _dataSet.CollectionChanged -= SeriesData_CollectionChanged;
                 _dataSet = value;
+                if (_dataSet != null) _dataSet.CollectionChanged += SeriesData_CollectionChanged;
+                Notify("SeriesData");
             }
+        }
+
+        void SeriesData_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
+        {
+            Notify("SeriesData");
         }
         #endregion
 
