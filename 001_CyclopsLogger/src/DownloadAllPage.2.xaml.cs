@@ -40,6 +40,9 @@ namespace CyclopsLogger
         {
             mtimer.Stop();
             mtimer.Tick -= TimerTick;
+            // Whichever of completion and timeout comes first ends the page's wait, so a later
+            // completion no longer reaches this page.
+            this.mViewModel.Cyclops.MemoryDownloadCompleted -= Cyclops_MemoryDownloadCompleted;
             // Controls must be changed through the page's dispatcher. When called from the UI
             // thread, Invoke runs DownloadCompleted before returning.
             this.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Normal, new Action(DownloadCompleted));

@@ -36,6 +36,7 @@ namespace CyclopsLogger
 
             DataContext = m_ViewModel;
 
+            myRouteList = m_ViewModel.RouteList;
             lvRoutes.ItemsSource = myRouteList;
             // The default view is shared by every control bound to this same collection, so
             // grouping by the Route property named "Site" shows up there as well.
@@ -43,7 +44,9 @@ namespace CyclopsLogger
             PropertyGroupDescription groupDescription = new PropertyGroupDescription("Site");
             view.GroupDescriptions.Add(groupDescription);
 
-            mySelectedRouteLocations = myRouteList[0].LocationList;
+            // With no routes yet (no route file), the location list starts empty.
+            if (myRouteList.Count > 0)
+                mySelectedRouteLocations = myRouteList[0].LocationList;
             
             lvLocations.ItemsSource = mySelectedRouteLocations;
 
@@ -131,9 +134,11 @@ namespace CyclopsLogger
 
         private void btnAddRoute_Click(object sender, RoutedEventArgs e)
         {
-            // The number comes from the current count. With three routes the new one is "MyRoute
-            // 4" with ID "4". After a deletion, that number can match a route that already exists.
+            // The number starts from the current count and moves past any ID already in use. With
+            // three routes the new one is "MyRoute 4" with ID "4", unless a route "4" remains.
             int idx = myRouteList.Count + 1;
+            while (myRouteList.Any(r => r.ID == idx.ToString()))
+                idx++;
             string strName = "MyRoute " + idx.ToString();
             Route newRoute = new Route() { Name = strName, Site = "MySite", ID = idx.ToString() };
             myRouteList.Add(newRoute);
@@ -156,6 +161,7 @@ namespace CyclopsLogger
                 tbSelectedRoute.Text = (lvRoutes.SelectedItem as Route).ToString();
 
                 mySelectedRouteLocations = (lvRoutes.SelectedItem as Route).LocationList;
+                lvLocations.ItemsSource = mySelectedRouteLocations;
             }
         }
 

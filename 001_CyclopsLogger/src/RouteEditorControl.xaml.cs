@@ -124,23 +124,19 @@ namespace CyclopsLogger
                     if(deleteLocation != null)
                     {
                         FocusManager.GetFocusedElement(this);
-                        // The owning route comes from the tree's selected node, not from the
-                        // button. This assumes the selected node's parent holds the clicked
-                        // location.
-                        if (_tree.SelectedNode != null)
+                        // The owning route is the one whose list holds the clicked location,
+                        // whichever tree node is selected.
+                        Route parentRoute = (_tree.Model as RouteViewModel).Root.FirstOrDefault(r => r.LocationList.Contains(deleteLocation));
+                        if(parentRoute != null)
                         {
-                                Route parentRoute = _tree.SelectedNode.Parent.Tag as Route;
-                                if(parentRoute != null)
-                                {
-                                    // delete location from List ...
-                                    int locIndex = (_tree.SelectedNode.Parent.Tag as Route).LocationList.IndexOf(deleteLocation);
-                                    // IndexOf gives -1 when that route does not hold the location,
-                                    // and then nothing is removed.
-                                    if (locIndex >= 0)
-                                    {
-                                        parentRoute.LocationList.RemoveAt(locIndex);
-                                    }
-                                }
+                            // delete location from List ...
+                            int locIndex = parentRoute.LocationList.IndexOf(deleteLocation);
+                            // IndexOf gives -1 when that route does not hold the location,
+                            // and then nothing is removed.
+                            if (locIndex >= 0)
+                            {
+                                parentRoute.LocationList.RemoveAt(locIndex);
+                            }
                         }
                     }
                 }

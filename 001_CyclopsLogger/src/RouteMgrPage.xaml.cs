@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
@@ -74,9 +75,9 @@ namespace CyclopsLogger
                 // The index is two digits up to 99. From 100 on it becomes three digits.
                 outp = outp + index.ToString("D2") + ",";                   // Index value
                 outp = outp + location.ID + ",";                            // Location ID
-                // Emissivity is scaled by 100 and truncated, not rounded, then padded to three
-                // digits. 0.95 gives "095" and 1.0 gives "100".
-                int tempInt = (int)(location.Emissivity*100.0f);            // Then Emissivity
+                // Emissivity is scaled by 100 and rounded, then padded to three digits. 0.95
+                // gives "095" and 1.0 gives "100".
+                int tempInt = (int)Math.Round(location.Emissivity*100.0f);  // Then Emissivity
                 outp = outp + tempInt.ToString("D3") + ",";                 
                 int windowEnabled = 0;                                      // Then Window enabled
                 if (location.WindowEnabled)
@@ -88,9 +89,9 @@ namespace CyclopsLogger
                     windowEnabled = 0;
                 }
                 outp = outp + windowEnabled.ToString() + ",";
-                // Window correction is scaled by 1000 and truncated, then padded to four digits.
+                // Window correction is scaled by 1000 and rounded, then padded to four digits.
                 // 0.85 gives "0850" and 1.0 gives "1000".
-                tempInt = (int)(location.WindowCorrection*1000.0f);
+                tempInt = (int)Math.Round(location.WindowCorrection*1000.0f);
                 outp = outp + tempInt.ToString("D4");
                 mCyclops.SendRouteLocation(outp);
                 index++;
@@ -170,9 +171,11 @@ namespace CyclopsLogger
 
         private void btnNewRoute_Click(object sender, RoutedEventArgs e)
         {
-            // The new ID is the next position in the root list, not a unique counter, so it can
-            // repeat an existing route's ID.
+            // The new ID starts at the next position in the root list and moves past any ID
+            // already in use.
             int n = mRouteListModel.Root.Count + 1;
+            while (mRouteListModel.Root.Any(r => r.ID == n.ToString()))
+                n++;
             Route route = new Route() { Name = "New Route", ID = n.ToString()};
             if (this.mTreeList._tree.SelectedNode != null)
             {

@@ -193,9 +193,12 @@ namespace CyclopsLogger
         {
             if (data.Count > 999)
                 return;
-            // Route IDs come from the row count: with 5 routes the new one is "R006". The limit
-            // above allows up to 1000 routes, and the last one is "R1000".
-            string tmpRoute = "R" + (data.Count + 1).ToString("D3");
+            // Route IDs start from the row count: with 5 routes the new one is "R006", or the next
+            // number that no route has yet. The limit above allows up to 1000 routes.
+            int n = data.Count + 1;
+            while (data.Any(r => r.ID == "R" + n.ToString("D3")))
+                n++;
+            string tmpRoute = "R" + n.ToString("D3");
             data.Add(new RouteItem(tmpRoute, "Route " + tmpRoute, 1.0, 1.0, false, true, ""));
             xTreeListView.SelectedItem = data.Last();
         }
@@ -230,7 +233,7 @@ namespace CyclopsLogger
                         item.UidString = item.CreateUidString();
                         item.CyclopsRouteSlot = 0;
                         xTreeListView.SelectedItem = item.Items[i + 1];
-                        return;
+                        break;
                     }
                 }
             }
@@ -422,18 +425,14 @@ namespace CyclopsLogger
             CsvSerializer<Location> loctationSer = new CsvSerializer<Location>();
             Route importedLocations = new Route();
 
-            using (FileStream stream = new FileStream(p[0], FileMode.Create, FileAccess.Write))
+            IList<Location> loadedLocations = null;
+
+            // The chosen file is only read, never written.
+            using (FileStream stream2 = new FileStream(p[0], FileMode.Open, FileAccess.Read))
             {
-                loctationSer.Serialize(stream, this.m_ViewModel.RouteList[0].LocationList);
-
-                IList<Location> loadedLocations = null;
-
-                using (FileStream stream2 = new FileStream(p[0], FileMode.Open, FileAccess.Read))
-                {
-                    loadedLocations = loctationSer.Deserialize(stream2);
-                }
-                importedLocations.LocationList = new ObservableCollection<Location>(loadedLocations);
+                loadedLocations = loctationSer.Deserialize(stream2);
             }
+            importedLocations.LocationList = new ObservableCollection<Location>(loadedLocations);
         }
     }
 }

@@ -18,6 +18,7 @@ namespace CyclopsLogger
     {
         Thread m_SearchThread;
         ManualResetEvent m_EventStopThread;
+        Exception m_SearchError;
         MyViewModel m_ViewModel;
         CyclopsDevice m_Cyclops;
 
@@ -37,7 +38,7 @@ namespace CyclopsLogger
             DataContext = m_ViewModel;
 
             // The search thread cannot touch the controls, so it passes these delegates to
-            // Dispatcher.Invoke to run list and progress updates on the UI thread.
+            // Dispatcher.BeginInvoke to run list and progress updates on the UI thread.
             m_DelegateAddDevice = new DelegateAddDevice(AddDevice);
             m_DelegateSetSearchInProgress = new DelegateSetSearchInProg(SetSearchInProgress);
 
@@ -106,10 +107,13 @@ namespace CyclopsLogger
         /// <summary>
         /// Runs on the UI thread through the dispatcher. If a search ends with an empty list
         /// outside simulation mode, a new search starts at once, so the progress indicator stays up
-        /// and discovery repeats until a device is found.
+        /// and discovery repeats until a device is found. If Bluetooth discovery failed instead,
+        /// its error is shown and no new search starts. A stopped search changes nothing here.
         /// </summary>
         private void SetSearchInProgress(bool isInProgress)
         {
+            if (m_EventStopThread.WaitOne(0, true)) return;
+
             if (isInProgress)
             {
                 progressIndicator.Visibility = Visibility.Visible;
@@ -121,6 +125,12 @@ namespace CyclopsLogger
                 {
                     progressIndicator.Visibility = Visibility.Hidden;
                     imgSearch.Visibility = Visibility.Visible;
+                }
+                else if (m_SearchError != null)
+                {
+                    progressIndicator.Visibility = Visibility.Hidden;
+                    imgSearch.Visibility = Visibility.Visible;
+                    MessageBox.Show(m_SearchError.Message);
                 }
                 else
                 {
@@ -147,6 +157,8 @@ namespace CyclopsLogger
         /// <param name="val"></param>
         private void AddDevice(String val)
         {
+            // Entries from a search stopped by a selection or by simulation mode are dropped.
+            if (m_EventStopThread.WaitOne(0, true)) return;
             m_ViewModel.AddDevice(val);
         }
 
@@ -158,6 +170,7 @@ namespace CyclopsLogger
             // Clears a stop request left by an earlier selection or by simulation mode, so the new
             // thread does not start already flagged to stop.
             m_EventStopThread.Reset();
+            m_SearchError = null;
             m_SearchThread = new Thread(SearchThreadFunction);
             m_SearchThread.Name = "Search Thread";
             m_SearchThread.Start();
@@ -169,12 +182,13 @@ namespace CyclopsLogger
         private void SearchThreadFunction()
         {
             // Set searching progress to true.
-            Dispatcher.Invoke(
+            Dispatcher.BeginInvoke(
                     m_DelegateSetSearchInProgress,
                     true);
 
             // Bluetooth and serial discovery each have their own try, so a Bluetooth failure still
-            // lets the serial search run. A failure in either simply adds no entries.
+            // lets the serial search run. A failure in either adds no entries, and a Bluetooth
+            // failure is kept to be shown if the search finds nothing.
             try
             {
                 // Discover Bluetooth Devices
@@ -183,17 +197,19 @@ namespace CyclopsLogger
                     // Empty names from discovery are not listed.
                     if (lstrPair.Length > 0)
                     {
-                        // Invoke waits for the UI thread to add the entry, so entries appear in
-                        // the order discovery returns them.
-                        Dispatcher.Invoke(
+                        // BeginInvoke queues the entry without waiting for the UI thread, so a
+                        // selection can wait for this thread. Entries still appear in the order
+                        // discovery returns them.
+                        Dispatcher.BeginInvoke(
                             m_DelegateAddDevice,
                             lstrPair);
                     }
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-                // Ignore, move to next.
+                // Move to next.
+                m_SearchError = ex;
             }
 
             // Search for Serial devices
@@ -204,7 +220,7 @@ namespace CyclopsLogger
                 string serialDevice = m_Cyclops.DiscoverSerialDevices();
                 if (serialDevice.Length > 0)
                 {
-                    Dispatcher.Invoke(
+                    Dispatcher.BeginInvoke(
                         m_DelegateAddDevice,
                         serialDevice);
                 }
@@ -218,7 +234,7 @@ namespace CyclopsLogger
             if (m_EventStopThread.WaitOne(0, true)) return;
 
             // Set searching progress to false.
-            Dispatcher.Invoke(
+            Dispatcher.BeginInvoke(
                m_DelegateSetSearchInProgress,
                false);
         }
@@ -241,8 +257,10 @@ namespace CyclopsLogger
             // SelectedIndex is -1 when nothing is selected, and that case is ignored.
             if (lb.SelectedIndex >= 0)
             {
-                // Stop thread.
+                // Stop thread, and wait for the discovery under way to end before connecting on
+                // the same device.
                 m_EventStopThread.Set();
+                m_SearchThread.Join();
 
                 string lstrSelected = lb.SelectedItem.ToString();
                 // Connect
@@ -312,8 +330,10 @@ namespace CyclopsLogger
 
         private void btnSearch_Click(object sender, RoutedEventArgs e)
         {
-            // The list is emptied first so that a repeated search does not show the same device
-            // twice.
+            // A search already running, or its automatic restart, is left to finish instead of
+            // starting a second one beside it. The list is emptied first so that a repeated
+            // search does not show the same device twice.
+            if (m_SearchThread.IsAlive) return;
             ClearDevices();
             StartThread();
         }
