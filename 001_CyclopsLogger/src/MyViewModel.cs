@@ -261,8 +261,8 @@ namespace CyclopsLogger
                 SaveValuesToFile(DataList, DownloadFileName, IsSaveFormatXML);
             }
 
-            // if erase selected, erase memory space
-            if (EraseAfterDownload)
+            // if erase selected, erase memory space (known only when an entry was downloaded)
+            if (EraseAfterDownload && DataList.Count() > 0)
             {
                 // Clears the memory space of the entry DataList[0] came from (the last stored
                 // entry), and only spaces 0 to 9.
@@ -970,7 +970,7 @@ namespace CyclopsLogger
         {
             if (System.Environment.TickCount >= TListupdate + 1000)
             {
-                TListupdate = Tnow;
+                TListupdate = System.Environment.TickCount;
                 _itemList.Add(val.ToString());
                 InvokePropertyChanged(new PropertyChangedEventArgs("ItemList"));
                 Measurement data = new Measurement();
@@ -1624,7 +1624,8 @@ namespace CyclopsLogger
                 MeasurementList.Clear();
                 // XML or CSV is chosen by the path. The live values are not reloaded from the
                 // file; only their change notifications are raised below.
-                MeasurementList = DeSerializeMeasurements(filePath);
+                // A file that can't be read leaves the list empty.
+                MeasurementList = DeSerializeMeasurements(filePath) ?? MeasurementList;
             }
             catch (Exception e)
             {
@@ -1848,9 +1849,8 @@ namespace CyclopsLogger
                 if (IsXmlFile)
                 {
                     XmlSerializer serializer = new XmlSerializer(typeof(ObservableCollection<Measurement>));
-                    StreamReader _reader = new StreamReader(path);
-                    eventList = (ObservableCollection<Measurement>)serializer.Deserialize(_reader);
-                    _reader.Close();
+                    using (StreamReader _reader = new StreamReader(path))
+                        eventList = (ObservableCollection<Measurement>)serializer.Deserialize(_reader);
                 }
                 else
                 {
@@ -1932,6 +1932,8 @@ namespace CyclopsLogger
             FilePathAndName = path;
 
             SaveValuesToFile(_measurementList, FilePathAndName, IsSaveFormatXML);
+            // CSV auto-save rewrites the file from this collection, so it takes what was saved.
+            CsvFileDataCollection = new ObservableCollection<Measurement>(_measurementList);
         }
 
         /// <summary>
@@ -1941,6 +1943,7 @@ namespace CyclopsLogger
         {
             CreateNewDataFile();
             SaveValuesToFile(_measurementList, FilePathAndName, IsSaveFormatXML);
+            CsvFileDataCollection = new ObservableCollection<Measurement>(_measurementList);
         }
 
         /// <summary>
@@ -1953,6 +1956,9 @@ namespace CyclopsLogger
             {
                 CreateNewDataFile();
                 SaveValuesToFile(_measurementList, IsXmlFormat ? FilePathAndName.Replace(".csv", ".xml") : FilePathAndName, IsXmlFormat);
+                // A CSV save fills the auto-save file, so CSV auto-save goes on from what was saved.
+                if (!IsXmlFormat)
+                    CsvFileDataCollection = new ObservableCollection<Measurement>(_measurementList);
             }
         }
 
@@ -2137,7 +2143,7 @@ namespace CyclopsLogger
                 { 
                     file = "CyclopsRoutes.xml";
                 }
-                if (!Directory.Exists(direc))
+                if (direc.Length > 0 && !Directory.Exists(direc))
                     Directory.CreateDirectory(direc);
 
                 using (StreamWriter writer = new StreamWriter(Path.Combine(direc, file), false))
@@ -2148,7 +2154,7 @@ namespace CyclopsLogger
             }
             catch (Exception e)
             {
-                
+                MessageBox.Show(e.Message);
             }
         }
 
