@@ -159,11 +159,12 @@ namespace CyclopsLogger
 
             // If there is any requests on the queue, don't process the watchdog tick, just return
             if (mSendMessageQueue.Count > 0) return;
-            foreach (string item in mSendMessageQueue)
-            {
-                if (item.Contains("RRT"))
-                    return;
-            }
+            lock (mSendMessageQueue)
+                foreach (string item in mSendMessageQueue)
+                {
+                    if (item.Contains("RRT"))
+                        return;
+                }
 
             if (mCyclopsData == null) 
                 return;
@@ -391,7 +392,7 @@ namespace CyclopsLogger
             Random rand = new Random();
 
             float temperature = (float)rand.Next(500, 600);
-            string value = temperature.ToString("f1");
+            string value = temperature.ToString("f1", CultureInfo.InvariantCulture);
             return "BHCI+" + value;
 
         }

@@ -176,6 +176,19 @@ namespace CyclopsLogger.Tests
                 Assert.InRange(reading.InstantTemp, 500, 599);
                 Assert.Equal(reading.InstantTemp, reading.MaxTemp);
                 Assert.Equal(CyclopsDevice.CyclopsTypes.C100, dut.Device.mCyclopsData.CyclopsType);
+
+                // On a PC that writes decimal commas too.
+                CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+                Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+                try
+                {
+                    dut.Device.RemoteTrigger();
+                }
+                finally
+                {
+                    Thread.CurrentThread.CurrentCulture = culture;
+                }
+                Assert.InRange(dut.NextReading().InstantTemp, 500, 599);
             }
         }
 
