@@ -178,16 +178,7 @@ namespace CyclopsLogger.Tests
                 Assert.Equal(CyclopsDevice.CyclopsTypes.C100, dut.Device.mCyclopsData.CyclopsType);
 
                 // On a PC that writes decimal commas too.
-                CultureInfo culture = Thread.CurrentThread.CurrentCulture;
-                Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
-                try
-                {
-                    dut.Device.RemoteTrigger();
-                }
-                finally
-                {
-                    Thread.CurrentThread.CurrentCulture = culture;
-                }
+                InDecimalCommaCulture(() => dut.Device.RemoteTrigger());
                 Assert.InRange(dut.NextReading().InstantTemp, 500, 599);
             }
         }
@@ -272,16 +263,7 @@ namespace CyclopsLogger.Tests
                 peer.Send("B0CI");
                 Assert.True(WaitFor(() => dut.Device.mCyclopsData.IsConnected), "heartbeat did not connect");
 
-                CultureInfo culture = Thread.CurrentThread.CurrentCulture;
-                Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
-                try
-                {
-                    dut.Device.SetCyclopsLocationInfo(2, 3, "L007", 0.95f, true, 0.85f);
-                }
-                finally
-                {
-                    Thread.CurrentThread.CurrentCulture = culture;
-                }
+                InDecimalCommaCulture(() => dut.Device.SetCyclopsLocationInfo(2, 3, "L007", 0.95f, true, 0.85f));
                 Assert.True(WaitFor(() => peer.Commands.Contains("ERL,2,3,L007,0.95,True,0.85")),
                     "sent: " + string.Join(" | ", peer.Commands));
             }
@@ -302,6 +284,21 @@ namespace CyclopsLogger.Tests
             Assert.Equal(0.85f, data.WindowCompensation, 4);
             Assert.Equal("BOILER0001", data.RouteID1);
             Assert.Equal("KILN0002", data.RouteID2);
+        }
+
+        /// <summary>Runs the action on this thread with a culture that writes decimal commas.</summary>
+        static void InDecimalCommaCulture(Action action)
+        {
+            CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+            try
+            {
+                action();
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
         }
 
         static bool WaitFor(Func<bool> condition, int timeout = Timeout)
