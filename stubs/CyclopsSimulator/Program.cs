@@ -1,5 +1,5 @@
 // Stand-in for the instrument: a simulated thermometer that answers the wire protocol as the
-// parser in 002_CyclopsLogger/src/CyclopsDevice.cs reads it.
+// parser in CyclopsLogger/src/CyclopsDevice.cs reads it.
 //
 //   mono CyclopsSimulator.exe [--tcp PORT] [--pty PATH] [--name NAME]
 //
