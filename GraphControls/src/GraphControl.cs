@@ -641,7 +641,7 @@ namespace GraphControls
 
             // Per-series bounds are gathered in parallel into separate slots and merged serially
             // below, so the shared min/max fields are never written concurrently.
-            Parallel.For(0, (Int32)num_data, i =>
+            Parallel.For(0, num_data, i =>
             {
                 if (_graphData[i].Visible)
                 {
@@ -964,7 +964,7 @@ namespace GraphControls
 
                         // num_points is the last index, not the count. Series with fewer than two
                         // points are not drawn at all, and the main loop stops one short so that
-                        // the step at 1050 can add the final point.
+                        // the step after the loop can add the final point.
                         int num_points = _graphData[g].DrawData.ScaledPoints.Length - 1;
 
                         if (num_points < 1) continue;
@@ -1206,7 +1206,7 @@ namespace GraphControls
 
             double cx = csr.X, cy = csr.Y;
                       
-                 Parallel.For(0, (Int32)_graphData.Count, j =>
+                 Parallel.For(0, _graphData.Count, j =>
                                     {
 
                 

@@ -93,12 +93,12 @@ namespace GraphControls
                     tempmaxy = _dataSet[i].Y;
                 }
             }
-            ScaleDataStruct StupidGoogleRefactor = new ScaleDataStruct();
-            StupidGoogleRefactor.MaxX = tempmaxx;
-            StupidGoogleRefactor.MaxY = tempmaxy;
-            StupidGoogleRefactor.MinX = tempminx;
-            StupidGoogleRefactor.MinY = tempminy;
-            return StupidGoogleRefactor;
+            ScaleDataStruct dataInfo = new ScaleDataStruct();
+            dataInfo.MaxX = tempmaxx;
+            dataInfo.MaxY = tempmaxy;
+            dataInfo.MinX = tempminx;
+            dataInfo.MinY = tempminy;
+            return dataInfo;
         }
         #region Public properties
 
