@@ -435,7 +435,7 @@ namespace CyclopsLogger
         {
             // Invoke runs AddValue on the page's UI thread and blocks the calling thread until it
             // returns, so the chart and view model are touched only there.
-            Dispatcher.Invoke(m_DelegateAddValue, (Temperature));
+            Dispatcher.Invoke(m_DelegateAddValue, Temperature);
 
         }
 
@@ -471,7 +471,7 @@ namespace CyclopsLogger
         void AddChartPoint(Measurement measurement)
         {
             // X is the running point index, resynchronised from series1's count after each add.
-            double x = (double)m_ChartNumPoints;
+            double x = m_ChartNumPoints;
 
             series1.SeriesData.Add(new GraphDataPoint(x, measurement.MaxValue, measurement.TimeStamp));
             series2.SeriesData.Add(new GraphDataPoint(x, measurement.CurrentValue, measurement.TimeStamp));

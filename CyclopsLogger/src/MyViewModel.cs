@@ -21,7 +21,7 @@ namespace CyclopsLogger
     /// </summary>
     public class MyViewModel : INotifyPropertyChanged
     {
-        private int TListupdate;
+        private int mLastItemListUpdateTick;
         private int Tnow;
 
         /// <summary>
@@ -491,9 +491,7 @@ namespace CyclopsLogger
             else
                 datetime += ".csv";
 
-            string fileName = Path.Combine(FileLocation, datetime);
-
-            return fileName;
+            return Path.Combine(FileLocation, datetime);
         }
 
         /// <summary>
@@ -503,8 +501,7 @@ namespace CyclopsLogger
         public void CreateNewDataFile()
         {
             m_DataFileSerializer = new XmlSerializer(typeof(ObservableCollection<Measurement>));
-            string fileName = CreateNewFileName();
-            FilePathAndName = fileName;
+            FilePathAndName = CreateNewFileName();
             CsvFileDataCollection.Clear();
             if (!Directory.Exists(LoggerSettings.DataFileLocation))
             {
@@ -968,9 +965,9 @@ namespace CyclopsLogger
         }
         public void AddValue(int val)
         {
-            if (System.Environment.TickCount >= TListupdate + 1000)
+            if (System.Environment.TickCount >= mLastItemListUpdateTick + 1000)
             {
-                TListupdate = System.Environment.TickCount;
+                mLastItemListUpdateTick = System.Environment.TickCount;
                 _itemList.Add(val.ToString());
                 InvokePropertyChanged(new PropertyChangedEventArgs("ItemList"));
                 Measurement data = new Measurement();
@@ -1114,10 +1111,10 @@ namespace CyclopsLogger
             }
             data.Units = GetCurrentUnits();
             // Make sure live values update even if not sending to file e.g. histogram mode
-            CurrentValue = (float)data.CurrentValue;
-            MinValue = (float)data.MinValue;
-            MaxValue = (float)data.MaxValue;
-            MeanValue = (float)data.MeanValue;
+            CurrentValue = data.CurrentValue;
+            MinValue = data.MinValue;
+            MaxValue = data.MaxValue;
+            MeanValue = data.MeanValue;
             // Only save when trigger pressed
             if (!LoggerSettings.IsTriggerPressedDataSaved &&
                 val.ByteCode != PacketCode.ClassicHold &&
@@ -1134,12 +1131,12 @@ namespace CyclopsLogger
             // converted so the chart holds a single unit.
             if (_measurementList.Last().Units != data.Units && _measurementList.Count > 1)
             {
-                ret = 2; // we have to update all points on the chart
+                ret = (int)NewMeasurementResponse.ReplacedLast; // we have to update all points on the chart
                 ChangeLiveDataUnits(data.Units);
             }
             else
             {
-                ret = 1;
+                ret = (int)NewMeasurementResponse.Completed;
             }
             // Auto-save writes only this entry.
             if (IsAutoSaveEnabled)
@@ -1285,8 +1282,7 @@ namespace CyclopsLogger
         /// </summary>
         private double ConvertTemperatureUnits(double reading)
         {
-            TempUnitsMode mode = LoggerSettings.selectedTempUnitsMode;
-            switch (mode)
+            switch (LoggerSettings.selectedTempUnitsMode)
             {
                 case TempUnitsMode.Celcius:
                     switch (m_Cyclops.mCyclopsData.CyclopsTemperatureUnits)
@@ -1327,8 +1323,7 @@ namespace CyclopsLogger
         /// </summary>
         private Measurement ConvertTemperatureUnits(Measurement reading)
         {
-            TempUnitsMode mode = LoggerSettings.selectedTempUnitsMode;
-            switch (mode)
+            switch (LoggerSettings.selectedTempUnitsMode)
             {
                 case TempUnitsMode.Celcius:
                     switch (m_Cyclops.mCyclopsData.CyclopsTemperatureUnits)
@@ -1789,11 +1784,10 @@ namespace CyclopsLogger
         /// </summary>
         private void SerializeMeasurementsCSV(ObservableCollection<Measurement> _measurementList, string FilePathAndName)
         {
-            ObservableCollection<Measurement> myMeasurements = _measurementList;
             using (FileStream stream = new FileStream(FilePathAndName, FileMode.Create, FileAccess.Write))
             {
                 CsvSerializer<Measurement> serializer = new CsvSerializer<Measurement>();
-                serializer.Serialize(stream, myMeasurements);
+                serializer.Serialize(stream, _measurementList);
             }
         }
 
@@ -2239,11 +2233,11 @@ namespace CyclopsLogger
                     string ver = mCyclopsFirmwareVersion;
                     if (ver.StartsWith("L"))
                     {
-                        float fverval = 0;
+                        float versionNumber = 0;
                         ver = ver.Replace('X', '.');
-                        if (float.TryParse(ver.Substring(1), out fverval))
+                        if (float.TryParse(ver.Substring(1), out versionNumber))
                         {
-                            if (fverval > 1f)
+                            if (versionNumber > 1f)
                             {
                                 CyclopsSupports9Routes = true;
                             }
