@@ -177,10 +177,9 @@ namespace CyclopsLogger
             System.Windows.Forms.SaveFileDialog saveFileDialog = new System.Windows.Forms.SaveFileDialog();
             saveFileDialog.Filter = "xml Files(*.xml)|*.xml|All(*.*)|*";
             saveFileDialog.InitialDirectory = m_ViewModel.FileLocation;
-            string fname = System.IO.Path.GetDirectoryName(m_ViewModel.LoggerSettings.RouteFilePath);
             // This replaces the directory set just above, so the dialog starts in the folder of
             // the current route file.
-            saveFileDialog.InitialDirectory = fname;
+            saveFileDialog.InitialDirectory = System.IO.Path.GetDirectoryName(m_ViewModel.LoggerSettings.RouteFilePath);
             if (saveFileDialog.ShowDialog() == System.Windows.Forms.DialogResult.OK)
             {
                 this.UpdateViewModelFromLocalModel();
@@ -420,7 +419,7 @@ namespace CyclopsLogger
             }
         }
 
-        private void ImportRouteData (string [] p)
+        private void ImportRouteData (string [] fileNames)
         {
             CsvSerializer<Location> loctationSer = new CsvSerializer<Location>();
             Route importedLocations = new Route();
@@ -428,9 +427,9 @@ namespace CyclopsLogger
             IList<Location> loadedLocations = null;
 
             // The chosen file is only read, never written.
-            using (FileStream stream2 = new FileStream(p[0], FileMode.Open, FileAccess.Read))
+            using (FileStream stream = new FileStream(fileNames[0], FileMode.Open, FileAccess.Read))
             {
-                loadedLocations = loctationSer.Deserialize(stream2);
+                loadedLocations = loctationSer.Deserialize(stream);
             }
             importedLocations.LocationList = new ObservableCollection<Location>(loadedLocations);
         }

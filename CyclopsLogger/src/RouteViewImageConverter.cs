@@ -10,20 +10,20 @@ namespace CyclopsLogger
     /// </summary>
     class RouteViewImageConverter : IValueConverter
     {
-        public object Convert (object obj, Type type, object parameter, CultureInfo culture)
+        public object Convert (object value, Type type, object parameter, CultureInfo culture)
         {
             // A null binding value shows the plain route icon rather than failing.
-            if (obj == null)
+            if (value == null)
             {
                 return "Images/Route.png";
             }
 
             // Any bound value that is not a RouteItem throws InvalidCastException here.
-            RouteItem item1 = (RouteItem)obj;
+            RouteItem routeItem = (RouteItem)value;
 
-            if (item1.IsRoute)
+            if (routeItem.IsRoute)
             {
-                switch (item1.CyclopsRouteSlot)
+                switch (routeItem.CyclopsRouteSlot)
                 {
                     case 0:
                         return "Images/Route.png";

@@ -8,28 +8,28 @@ namespace CyclopsLogger
     public class RouteViewModel : ITreeModel
     {
         /// <summary>
-        /// Builds count1 routes, each holding count2 locations. For example, (2, 3, n) gives "Route
-        /// 0" and "Route 1", each with "Location 0" to "Location 2".
+        /// Builds routeCount routes, each holding locationCount locations. For example, (2, 3, n)
+        /// gives "Route 0" and "Route 1", each with "Location 0" to "Location 2".
         /// </summary>
-        public static RouteViewModel CreateTestModel(int count1, int count2, int count3)
+        public static RouteViewModel CreateTestModel(int routeCount, int locationCount, int count3)
         {
-            RouteViewModel model1 = new RouteViewModel();
+            RouteViewModel model = new RouteViewModel();
 
-            for (int i = 0; i < count1; i++)
+            for (int i = 0; i < routeCount; i++)
             {
-                Route node1 = new Route();
-                node1.Name = "Route " + i;
+                Route route = new Route();
+                route.Name = "Route " + i;
 
-                for (int j = 0; j < count2; j++)
+                for (int j = 0; j < locationCount; j++)
                 {
-                    Location node2 = new Location();
-                    node2.Name = "Location " + j;
-                    node1.LocationList.Add(node2);
+                    Location location = new Location();
+                    location.Name = "Location " + j;
+                    route.LocationList.Add(location);
                 }
-                model1.Root.Add(node1);
+                model.Root.Add(route);
             }
 
-            return model1;
+            return model;
         }
 
         public ObservableCollection<Route> Root { get; set; }

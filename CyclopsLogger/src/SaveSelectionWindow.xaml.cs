@@ -33,8 +33,7 @@ namespace CyclopsLogger
                 Environment.GetFolderPath(Environment.SpecialFolder.Personal);
 
             // Qualified because inside this window DialogResult names the WPF bool? property.
-            DialogResult dialogResult = System.Windows.Forms.DialogResult.OK;
-            if (saveFileDialog1.ShowDialog() == dialogResult)
+            if (saveFileDialog1.ShowDialog() == System.Windows.Forms.DialogResult.OK)
             {
                 SelectedPath = saveFileDialog1.FileName;
             }

@@ -40,13 +40,11 @@ namespace CyclopsLogger
             }
             set
             {
-                CyclopsTypes tempTypeValue = value;
-
                 // Assigning the current type again keeps the loaded table instead of building a
                 // new one.
-                if (_cyclopsType != tempTypeValue)
+                if (_cyclopsType != value)
                 {
-                    _cyclopsType = tempTypeValue;
+                    _cyclopsType = value;
 
                     switch (_cyclopsType)
                     {

@@ -9,9 +9,9 @@ namespace CyclopsLogger
         /// <summary>
         /// Any value that is not a Route, including null, gets the location icon.
         /// </summary>
-        public object Convert(object o, Type type, object parameter, System.Globalization.CultureInfo culture)
+        public object Convert(object value, Type type, object parameter, System.Globalization.CultureInfo culture)
         {
-            if (o is Route)
+            if (value is Route)
             {
                 return "Images/Route.png";
             }
