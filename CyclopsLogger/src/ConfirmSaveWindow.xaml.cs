@@ -38,11 +38,11 @@ namespace CyclopsLogger
             InitializeComponent();
         }
 
-        public ConfirmSaveWindow(string p)
+        public ConfirmSaveWindow(string path)
         {
             InitializeComponent();
 
-            Path = p;
+            Path = path;
 
             // Splits at the last backslash, e.g. "C:\data\run.xml" gives folder "C:\data\" and
             // name "run.xml". With no backslash, or one only at index 0, both boxes stay empty.

@@ -40,7 +40,7 @@ namespace CyclopsLogger
 
         private void btnDownloadAll_Click(object sender, RoutedEventArgs e)
         {
-            NavigationService.Navigate(new DownloadAllPage((mViewModel)));
+            NavigationService.Navigate(new DownloadAllPage(mViewModel));
         }
 
         private void btnClearCyclopsData_Click(object sender, RoutedEventArgs e)

@@ -92,7 +92,7 @@ namespace CyclopsLogger
         }
 
 
-        private void btnFileBrowse_Click(object sender, RoutedEventArgs e)
+        private void btnOpenFile_Click(object sender, RoutedEventArgs e)
         {
             mViewModel.LoadDownloadedData();
             // Removes the two newest back entries, so GoBack skips past them to the page before.
