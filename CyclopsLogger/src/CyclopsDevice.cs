@@ -846,8 +846,8 @@ namespace CyclopsLogger
                                         if (len > 20 && !m_LoggerMemoryDownloadInProgress)
                                         {
                                             isAdvancedData = true;
-                                            string[] spaceSplitArr = new string[] { "\r\n" };
-                                            string[] measure = testRead.Split(spaceSplitArr, StringSplitOptions.RemoveEmptyEntries);
+                                            string[] lineSplitArr = new string[] { "\r\n" };
+                                            string[] measure = testRead.Split(lineSplitArr, StringSplitOptions.RemoveEmptyEntries);
                                             string temperature = measure[0];
                                             if (double.TryParse(temperature, numStyle, cultureInfo, out tempVal) && len > 4)
                                             {
@@ -1080,15 +1080,14 @@ namespace CyclopsLogger
                                 NumClassicDataReadings++;
                             }
 
-                            // The name is the reverse of the value: true means process. The first
-                            // two data readings after each ClassicHold (count 1 and 2) set it to
-                            // false and are not charted or added to the statistics.
-                            var doNotProcessFirstTwoMeasurements = true;
+                            // The first two data readings after each ClassicHold (count 1 and 2)
+                            // set it to false and are not charted or added to the statistics.
+                            var processMeasurement = true;
                             if (NumClassicDataReadings <= 2)
                             {
                                 if (pCode == PacketCode.ClassicData || pCode == PacketCode.AdvancedData || pCode == PacketCode.AdvancedBurst)
                                 {
-                                    doNotProcessFirstTwoMeasurements = false;
+                                    processMeasurement = false;
                                 }
                             }
                            
@@ -1101,7 +1100,7 @@ namespace CyclopsLogger
                             #region get data glue
                             if (pCode != PacketCode.Heartbeat &&
                             dCode != DataCode.Emissivity &&
-                               dCode != DataCode.Window && doNotProcessFirstTwoMeasurements)
+                               dCode != DataCode.Window && processMeasurement)
                             {
                                 double valToAdd=0;
 
@@ -1757,7 +1756,7 @@ namespace CyclopsLogger
                     if (mSendMessageQueue.Count > 0)
                     {
                             lock (mSendMessageQueue)
-                                tempSendMessage = mSendMessageQueue.Dequeue().ToString();
+                                tempSendMessage = mSendMessageQueue.Dequeue();
                             // A route delete keeps IsWaitingResponse set until the device answers
                             // with a 'D','R' line containing 'X'. This stops the next command
                             // going out in the middle of the delete.
@@ -1870,8 +1869,8 @@ namespace CyclopsLogger
 
         private void SearchThreadFunction()
         {
-            var cli = m_BtClient.DiscoverDevicesInRange();
-            foreach (var item in cli)
+            var devicesInRange = m_BtClient.DiscoverDevicesInRange();
+            foreach (var item in devicesInRange)
             {
                 if (item.DeviceName.Contains("Cyclops"))
                 {

@@ -157,10 +157,10 @@ namespace CyclopsLogger
             {
                 if (port.IsOpen)
                 {
-                    int num = port.Read(buffer, 0, buffer.Length);
-                    if (num != 0)
+                    int bytesRead = port.Read(buffer, 0, buffer.Length);
+                    if (bytesRead != 0)
                     {
-                        string data = Encoding.Default.GetString(buffer, 0, num);
+                        string data = Encoding.Default.GetString(buffer, 0, bytesRead);
                     }
                 }
             }
