@@ -2217,9 +2217,9 @@ namespace CyclopsLogger
 
         /// <summary>
         /// Only a changed value is processed. In a version starting with "L", 'X' is read as the
-        /// decimal point, parsed with the current culture. "L1X2" gives 1.2, above 1, so 9 routes
-        /// are enabled. "L1X0" gives 1.0 and leaves the flag as it was. Any version not starting
-        /// with "L" disables it.
+        /// decimal point whatever the PC's culture, as the device layer reads it. "L1X2" gives 1.2,
+        /// above 1, so 9 routes are enabled. "L1X0" gives 1.0 and leaves the flag as it was. Any
+        /// version not starting with "L" disables it.
         /// </summary>
         public string CyclopsFirmwareVersion
         {
@@ -2235,7 +2235,7 @@ namespace CyclopsLogger
                     {
                         float versionNumber = 0;
                         ver = ver.Replace('X', '.');
-                        if (float.TryParse(ver.Substring(1), out versionNumber))
+                        if (float.TryParse(ver.Substring(1), System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out versionNumber))
                         {
                             if (versionNumber > 1f)
                             {
